@@ -680,6 +680,9 @@ Error_Handler:
                                 Exit Function
                             End If
 
+                            frmMain.SetOutputStatus(0, 0)
+                            frmMain.SetOutputStatus(1, 0)
+
                         End If
                     End If
                 End If
