@@ -32,7 +32,7 @@ Module Stimulus
     Public gstLeft As EarStimulus = New EarStimulus With {.sTimeBase = 1}
     Public gstRight As EarStimulus = New EarStimulus With {.sTimeBase = 1}
 
-    Private gobjMatlab As Object
+    Private mobjMatlab As Object
     Private mszStimFile As String = ""
     Private mszContent As String = ""
 
@@ -54,6 +54,7 @@ Module Stimulus
         Dim szAnswer As String
         Dim lI As Integer
 
+        If Len(mszStimFile) = 0 Then Return "MatlabStimulus: no stimulus started"
         For lI = 0 To UBound(avarArgs)
             If lI > 0 Then szCommand &= ", "
             szCommand &= TStr(avarArgs(lI))
@@ -61,8 +62,8 @@ Module Stimulus
         szCommand &= ");"
 
         Try
-            If gobjMatlab Is Nothing Then gobjMatlab = CreateObject("Matlab.Application")
-            szAnswer = gobjMatlab.Execute(szCommand) & ""
+            If mobjMatlab Is Nothing Then mobjMatlab = CreateObject("Matlab.Application")
+            szAnswer = mobjMatlab.Execute(szCommand) & ""
         Catch ex As Exception
             Return "MATLAB not available: " & ex.Message
         End Try

@@ -1,6 +1,6 @@
 Public Class StartTests
 
-    <Fact> Public Sub StartDefinesColumnsResultsAndDefaultSettings()
+    <Fact> Public Sub StartDefinesColumnsAndDefaultSettings()
         StartProgram()
         With ExpSuite.My.MyProject.Forms.frmMain.grdItems
             Assert.Equal(21, .Columns.Count)
