@@ -7,7 +7,7 @@ Public Class ExperimentTests
         OnExpShow(glExpType, New Proc.RECT With {.Width = 600, .Height = 500}, 0)
         Dim frm As frmExp = ExpSuite.My.MyProject.Forms.frmExp
         Dim lStep As Integer = 0
-        Using tmr As New Timer With {.Interval = 20}
+        Using tmr As New Timer With {.Interval = 50}
             AddHandler tmr.Tick, Sub()
                                      If lStep > UBound(alScript) OrElse Not frm.cmdStart.Enabled Then Exit Sub
                                      If alScript(lStep) < 0 Then frm.cmdStart.PerformClick() Else frm.acmdResponse(alScript(lStep)).PerformClick()
