@@ -16,7 +16,7 @@ Module FWintern
     Public gszExpResponseNames(0) As String
     Public gszExpRequestText(0) As String
 
-    'Settings: bit 1 marks a numeric value, vfMin and vfMax the limits dMin and dMax
+    'Settings: vfNumeric marks a numeric value, vfMin and vfMax the limits dMin and dMax
     <Flags()> Public Enum VariableFlags
         vfNumeric = 1
         vfMin = 512

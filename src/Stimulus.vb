@@ -11,11 +11,10 @@ Module Stimulus
         eRightChannel = 1
     End Enum
 
+    ' A block's status: 0 idle, being made, made, 3 playing
     Public Enum enumBlockStatus
-        bsBlockIdle = 0
         bsBlockBusy = 1
         bsBlockReady = 2
-        bsBlockPlaying = 3
     End Enum
 
     Public Enum enumExperi

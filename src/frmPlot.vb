@@ -36,7 +36,7 @@ Public Class frmPlot
                 End If
             Next
         Next
-        If aadAmps.Count = 0 Or rc.Width < 10 Or rc.Height < 10 Then
+        If aadAmps.Count = 0 Then
             e.Graphics.DrawString("No amplitudes in the selected item(s).", Font, Brushes.Black, 10, 10)
             Exit Sub
         End If
