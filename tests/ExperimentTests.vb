@@ -1,21 +1,22 @@
 Public Class ExperimentTests
 
     ' Shows the listener's window as Start Experiment does and runs the experiment from item 0.
-    ' A timer plays the listener: whenever responses are enabled, it presses the next button of
-    ' the script (-1 = Start, else the answer's button).
+    ' The listener presses the next button of the script (-1 = Start, else the answer's button)
+    ' once each time the window enables its responses; the press is queued, so it comes inside
+    ' the wait loop's DoEvents, as a listener's would.
     Private Function RunExperiment(ByVal alScript() As Integer) As String
         OnExpShow(glExpType, New Proc.RECT With {.Width = 600, .Height = 500}, 0)
         Dim frm As frmExp = ExpSuite.My.MyProject.Forms.frmExp
         Dim lStep As Integer = 0
-        Using tmr As New Timer With {.Interval = 50}
-            AddHandler tmr.Tick, Sub()
-                                     If lStep > UBound(alScript) OrElse Not frm.cmdStart.Enabled Then Exit Sub
-                                     If alScript(lStep) < 0 Then frm.cmdStart.PerformClick() Else frm.acmdResponse(alScript(lStep)).PerformClick()
-                                     lStep += 1
-                                 End Sub
-            tmr.Start()
-            RunExperiment = OnStartExperiment(0)
-        End Using
+        Dim hPress As EventHandler = Sub()
+                                         If lStep > UBound(alScript) OrElse Not frm.cmdStart.Enabled Then Exit Sub
+                                         Dim cmd As Button = If(alScript(lStep) < 0, frm.cmdStart, frm.acmdResponse(alScript(lStep)))
+                                         lStep += 1
+                                         frm.BeginInvoke(New MethodInvoker(AddressOf cmd.PerformClick))
+                                     End Sub
+        AddHandler frm.cmdStart.EnabledChanged, hPress
+        RunExperiment = OnStartExperiment(0)
+        RemoveHandler frm.cmdStart.EnabledChanged, hPress
         frm.Hide()
     End Function
 
