@@ -53,7 +53,6 @@ Module Stimulus
         Dim szAnswer As String
         Dim lI As Integer
 
-        If Len(mszStimFile) = 0 Then Return "MatlabStimulus: no stimulus started"
         For lI = 0 To UBound(avarArgs)
             If lI > 0 Then szCommand &= ", "
             szCommand &= TStr(avarArgs(lI))
