@@ -607,6 +607,10 @@ Error_Handler:
         '##########################################################################
 
         szError = Output.LoadStimulationFile(szLOff, szHOff, , )
+        If Len(szError) Then
+            OnStimulateSelected = "Stimulate Selected Item: " & szError
+            Exit Function
+        End If
         frmMain.SetStatus("Lref: " & szLOff)
         frmMain.SetStatus("Rref: " & szHOff)
         frmMain.SetOutputStatus(0, 3)
@@ -652,6 +656,10 @@ Error_Handler:
                     '##########################################################################
 
                     szError = Output.LoadStimulationFile(szLeft, szRight, , )
+                    If Len(szError) Then
+                        OnStimulateSelected = "Stimulate Selected Item: " & szError
+                        Exit Function
+                    End If
                     frmMain.SetStatus("Ltar: " & szLeft)
                     frmMain.SetStatus("Rtar: " & szRight)
                     frmMain.SetOutputStatus(0, 3)
@@ -1185,6 +1193,9 @@ GoOut:
                     '##########################################################################
                     'Present Reference and Target Sequence accoring to test requests
                     '##########################################################################
+
+                    'Reference in the first (lDB = 0) or in the second interval (lDB = 1), at random
+                    lDB = CInt(Int(Rnd() * 2))
 
                     For lRRef1Or2 = 0 To 1
 

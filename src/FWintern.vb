@@ -85,6 +85,7 @@ Module FWintern
     '--------------------------------------------------------------------------------
     Public Function StartUp() As String
 
+        Randomize()
         ItemList = New clsItemList(frmMain.grdItems)
         Events.OnLoad()
         StartUp = frmSettings.LoadDefaults()
