@@ -99,7 +99,7 @@ Module Create
         '   lPeriod : pulse period for REF or TAR stimulus conditions
 
         Dim ErrMessage As String
-        Dim SIPIOffset8 As Integer
+        Dim lOffset As Integer
         Dim lTrapNumber As Integer
         Dim stim As New clsSTIMULUS
 
@@ -133,7 +133,7 @@ Module Create
                     ' Durations are handed over in time-base ticks. For example, sPP 400 with
                     ' sTimeBase 0.5 gives 800.
                     .lPulsePeriod = Val(Round(sPP / gstLeft.sTimeBase))
-                    SIPIOffset8 = Val(Round(glOffsetL / gstLeft.sTimeBase))
+                    lOffset = Val(Round(glOffsetL / gstLeft.sTimeBase))
 
                     Select Case glExpType
                         Case enumExperi.eVOPLS
@@ -141,7 +141,7 @@ Module Create
                             ' The same threshold fills both threshold arguments. Ramps are given
                             ' in pulses (ramp 50 with sPP 1000 gives 50), the trapezoid spacing in
                             ' time-base ticks, and the rate as 1000000 / lPeriod (2000 gives 500).
-                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, SIPIOffset8, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParL(lEl - 1).sTHR, gfreqParL(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / gstLeft.sTimeBase), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
+                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParL(lEl - 1).sTHR, gfreqParL(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / gstLeft.sTimeBase), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
                     End Select
 
                     If Len(ErrMessage) Then GoTo AssignStimulus_Error
@@ -180,14 +180,14 @@ Module Create
                     .lRange = gfreqParR(lEl - 1).lRange
                     .lPhDur = Val(Round((gfreqParR(lEl - 1).lPhDur / gstRight.sTimeBase)))
                     .lPulsePeriod = Val(Round(sPP / gstRight.sTimeBase))
-                    SIPIOffset8 = Val(Round(glOffsetR / gstRight.sTimeBase))
+                    lOffset = Val(Round(glOffsetR / gstRight.sTimeBase))
 
                     Select Case glExpType
                         Case enumExperi.eVOPLS
 
                             ' Same argument layout as the left ear, using the right ear's
                             ' parameters and time base.
-                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, SIPIOffset8, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParR(lEl - 1).sTHR, gfreqParR(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / (gstRight.sTimeBase)), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
+                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParR(lEl - 1).sTHR, gfreqParR(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / (gstRight.sTimeBase)), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
                     End Select
 
                     If Len(ErrMessage) Then GoTo AssignStimulus_Error
@@ -256,10 +256,10 @@ Function CreateStimSequence(ByVal lRow As Integer, _
         Dim lTarSIPIp As Double
         Dim lTarMD As Double
         Dim lTarPP As Double
-        Dim sampamppa As Double
-        Dim sampamppb As Double
-        Dim sampampta As Double
-        Dim sampamptb As Double
+        Dim sAmpRefL As Double
+        Dim sAmpRefR As Double
+        Dim sAmpTarL As Double
+        Dim sAmpTarR As Double
         Dim lAmpPeriodRef As Double
         Dim lAmpPeriodTar As Double
 
@@ -311,8 +311,8 @@ Function CreateStimSequence(ByVal lRow As Integer, _
         lTarSIPIp = Val(c.Item(lRow, "TARGET SIPI PHASE"))
 
         '--- Referenz Channel
-        sampamppa = glRefAmpL
-        sampamppb = glRefAmpR
+        sAmpRefL = glRefAmpL
+        sAmpRefR = glRefAmpR
 
         ' SIPI factor 4 with REF PP 2500 gives 10. This value reaches CreateStimulus as
         ' lSipiPeriod.
@@ -326,23 +326,23 @@ Function CreateStimSequence(ByVal lRow As Integer, _
         End If
 
         '--- assign stimuli
-        If sampamppa <> -1 Then
+        If sAmpRefL <> -1 Then
             '--- create names for reference stimulus
-            szLeftref = CreateStimFileName(lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lSipiFact, sampamppa, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "L")
+            szLeftref = CreateStimFileName(lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lSipiFact, sAmpRefL, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "L")
             ' An existing reference file with the same name is reused rather than rebuilt.
             If CheckStimulationFile(szLeftref) = False Then
                 '--- create reference stimuli for the left ear
-                ErrMessage = CreateStimulus(glElectrodeL, enumEarChannel.eLeftChannel, lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lAmpPeriodRef, sampamppa, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szLeftref)
+                ErrMessage = CreateStimulus(glElectrodeL, enumEarChannel.eLeftChannel, lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lAmpPeriodRef, sAmpRefL, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szLeftref)
                 If Len(ErrMessage) Then GoTo AssignStimulus_Error
             End If
         End If
 
-        If sampamppb <> -1 Then
+        If sAmpRefR <> -1 Then
             '--- create names for the reference stimulus
-            szRightref = CreateStimFileName(lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lSipiFact, sampamppb, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "R")
+            szRightref = CreateStimFileName(lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lSipiFact, sAmpRefR, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "R")
             If CheckStimulationFile(szRightref) = False Then
                 '--- create reference stimuli for the right ear
-                ErrMessage = CreateStimulus(glElectrodeR, enumEarChannel.eRightChannel, lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lAmpPeriodRef, sampamppb, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szRightref)
+                ErrMessage = CreateStimulus(glElectrodeR, enumEarChannel.eRightChannel, lSipiPeriod, lRefSIPIw, lRefSIPIp, lRefMD, lRefPP, lAmpPeriodRef, sAmpRefR, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szRightref)
                 If Len(ErrMessage) Then GoTo AssignStimulus_Error
             End If
         End If
@@ -351,33 +351,33 @@ Function CreateStimSequence(ByVal lRow As Integer, _
 
         '--- Signal Channel
         If sAmpLtar = - 200 Then
-            sampampta = Val(c.Item(lRow, "START AMP L"))
+            sAmpTarL = Val(c.Item(lRow, "START AMP L"))
         Else
-            sampampta = sAmpLtar
+            sAmpTarL = sAmpLtar
         End If
 
         If sAmpRtar = - 200 Then
-            sampamptb = Val(c.Item(lRow, "START AMP R"))
+            sAmpTarR = Val(c.Item(lRow, "START AMP R"))
         Else
-            sampamptb = sAmpRtar
+            sAmpTarR = sAmpRtar
         End If
 
         c = Nothing
 
         ' There is no CheckStimulationFile test here, so target files are always built again.
-        If sampampta <> -1 Then
+        If sAmpTarL <> -1 Then
             '--- create names for the target stimulus
-            szLeft = CreateStimFileName(lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lSipiFact, sampampta, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "L")
+            szLeft = CreateStimFileName(lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lSipiFact, sAmpTarL, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "L")
             '--- create target stimuli for the left ear
-            ErrMessage = CreateStimulus(glElectrodeL, enumEarChannel.eLeftChannel, lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lAmpPeriodTar, sampampta, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szLeft)
+            ErrMessage = CreateStimulus(glElectrodeL, enumEarChannel.eLeftChannel, lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lAmpPeriodTar, sAmpTarL, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szLeft)
             If Len(ErrMessage) Then GoTo AssignStimulus_Error
         End If
 
-        If sampamptb <> -1 Then
+        If sAmpTarR <> -1 Then
             '--- create names for the target stimulus
-            szRight = CreateStimFileName(lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lSipiFact, sampamptb, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "R")
+            szRight = CreateStimFileName(lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lSipiFact, sAmpTarR, lTrapLength, lTrapNr, sTrapInterval, lRampOn, lRampOff, "R")
             ' --- create target stimuli for the right ear
-            ErrMessage = CreateStimulus(glElectrodeR, enumEarChannel.eRightChannel, lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lAmpPeriodTar, sampamptb, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szRight)
+            ErrMessage = CreateStimulus(glElectrodeR, enumEarChannel.eRightChannel, lSipiPeriod, lTarSIPIw, lTarSIPIp, lTarMD, lTarPP, lAmpPeriodTar, sAmpTarR, lTrapLength, sTrapInterval, lTrapNr, lRampOn, lRampOff, szRight)
             If Len(ErrMessage) Then GoTo AssignStimulus_Error
         End If
 

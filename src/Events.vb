@@ -346,7 +346,7 @@ Module Events
     '####################################################################
     Public Sub OnExpShow(ByRef lType As Integer, ByRef rectPos As Proc.RECT, Optional ByRef lFlags As frmExp.EXPFLAGS = 0)
 
-        Dim lUbound2() As Integer
+        Dim alResponse() As Integer
 
         'Initialize Experimental Form
         Dim szError As String = frmExp.Init(glExpMode(lType), glExpAFC(lType), glExpIFC(lType), lFlags)
@@ -362,23 +362,23 @@ Module Events
         frmExp.SetResponseNames(aszButton)
 
         'Setting Buttons for Responses
-        ReDim lUbound2(glExpAFC(lType) - 1)
+        ReDim alResponse(glExpAFC(lType) - 1)
         Select Case lType
             Case 0
-                lUbound2(0) = 6
-                lUbound2(1) = 7
+                alResponse(0) = 6
+                alResponse(1) = 7
         End Select
-        frmExp.SetResponseButtons(lUbound2, 0)
+        frmExp.SetResponseButtons(alResponse, 0)
 
         'Setting Keys for Responses
-        ReDim lUbound2(glExpAFC(lType) - 1)
+        ReDim alResponse(glExpAFC(lType) - 1)
         Select Case lType
             Case 0
                 ' NumPad4 answers the first interval and NumPad6 the second, in the order of the
                 ' response names.
-                lUbound2(0) = Keys.NumPad4
-                lUbound2(1) = Keys.NumPad6
-                frmExp.SetResponseKeys(lUbound2, Keys.Add, Keys.Add)
+                alResponse(0) = Keys.NumPad4
+                alResponse(1) = Keys.NumPad6
+                frmExp.SetResponseKeys(alResponse, Keys.Add, Keys.Add)
         End Select
 
         'Set Request and Result Lable
@@ -809,8 +809,8 @@ GoOut:
     Public Function OnStartExperiment(ByRef lRow As Integer) As String
 
         Dim lStart As Long
-        Dim lRRef1Or2, lDB As Integer
-        Dim lTO1, lTO_Waiting, lResponse As Integer
+        Dim lRRef1Or2, lRefInterval As Integer
+        Dim lTO1, lRespSum, lResponse As Integer
         Dim lI As Integer
         Dim dStepSize As Double
         Dim lFirstTime As Boolean
@@ -1194,13 +1194,13 @@ GoOut:
                     'Present Reference and Target Sequence accoring to test requests
                     '##########################################################################
 
-                    'Reference in the first (lDB = 0) or in the second interval (lDB = 1), at random
-                    lDB = CInt(Int(Rnd() * 2))
+                    'Reference in the first (lRefInterval = 0) or in the second interval (lRefInterval = 1), at random
+                    lRefInterval = CInt(Int(Rnd() * 2))
 
                     For lRRef1Or2 = 0 To 1
 
                         'Load Reference to PC then TDT ,Set Pause 1 and Wait 2
-                        If lRRef1Or2 = lDB Then
+                        If lRRef1Or2 = lRefInterval Then
                             'Load Reference
                             szError = Output.LoadStimulationFile(szLOff, szROff, , )
                             frmMain.SetStatus("Lref: " & szLOff)
@@ -1232,7 +1232,7 @@ GoOut:
 
                         'Show interval
 
-                        If lRRef1Or2 = lDB Then
+                        If lRRef1Or2 = lRefInterval Then
                             frmExp.ShowStimScreen(lRRef1Or2)
                         Else
                             frmExp.ShowStimScreen(lRRef1Or2)
@@ -1277,10 +1277,10 @@ GoOut:
 
 
                     'Ask if Ref or Target is higher
-                    If lDB = 0 Then
+                    If lRefInterval = 0 Then
                         frmMain.SetStatus("Waiting for response... (R T) (DR: " & .Item(.ItemIndex, "DEC. RULE") & ")")
 
-                    ElseIf lDB = 1 Then
+                    ElseIf lRefInterval = 1 Then
                         frmMain.SetStatus("Waiting for response... (T R) (DR: " & .Item(.ItemIndex, "DEC. RULE") & ")")
 
                     End If
@@ -1315,11 +1315,11 @@ GoOut:
                     'Clear Result Lable and write selection
                     frmExp.ShowNextScreen("Antwort: Ton " & TStr(lResponse + 1), Color.Black)
 
-                    ' The parity decides which answer is stored as "1". The interval equal to lDB
-                    ' plays the reference and the other plays the target. With lDB 0 and rule 0,
-                    ' answer 1 (the target interval) gives (1+0+0) Mod 2 = 1 and is stored as 1.
-                    ' Rule 1 flips this, so answer 0 is stored as 1.
-                    If ((lResponse + lDB) + Val(.Item(.ItemIndex, "DEC. RULE"))) Mod 2 = 1 Then
+                    ' The parity decides which answer is stored as "1". The interval equal to
+                    ' lRefInterval plays the reference and the other plays the target. With
+                    ' lRefInterval 0 and rule 0, answer 1 (the target interval) gives (1+0+0) Mod 2 = 1
+                    ' and is stored as 1. Rule 1 flips this, so answer 0 is stored as 1.
+                    If ((lResponse + lRefInterval) + Val(.Item(.ItemIndex, "DEC. RULE"))) Mod 2 = 1 Then
                         '### ITEM RESULT is correct ###
 
                         'Save Response
@@ -1403,16 +1403,16 @@ GoOut:
                         aszResp = Split(.Item(.ItemIndex, "RESPONSES"), " ")
 
                         If UBound(aszResp) >= lXDown1Up Then
-                            lTO_Waiting = 0
+                            lRespSum = 0
 
                             For lI = 1 To lXDown1Up
                                 ' Responses are only "0" or "1". The sum equals X only if the X
                                 ' answers before this 0 were all 1. With X = 3, "1 1 1 0" is a
                                 ' turnaround and needs at least X+1 responses.
-                                lTO_Waiting = lTO_Waiting + Val(aszResp(UBound(aszResp) - lI))
+                                lRespSum = lRespSum + Val(aszResp(UBound(aszResp) - lI))
                             Next
 
-                            If lTO_Waiting = lXDown1Up Then
+                            If lRespSum = lXDown1Up Then
 
                                 Console.WriteLine("TURNAROUND")
                                 szTurn = TStr(dLAmp) & "/" & TStr(dRAmp)
