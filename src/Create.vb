@@ -104,7 +104,7 @@ Module Create
         Dim stim As New clsSTIMULUS
 
         ' Trapezoid length counted in pulses: lTrapLength 300 with sPP 1000 gives 300.
-        lTrapNumber = Val(1000 * lTrapLength / sPP)
+        lTrapNumber = 1000 * lTrapLength / sPP
 
         ' Only the left and right channel values build anything. Any other lCh returns "" with no
         ' file made.
@@ -129,11 +129,11 @@ Module Create
                     .lRange = gfreqParL(lEl - 1).lRange
                     ' Electrode numbers are one-based. CreateStimSequence checks that gfreqParL
                     ' reaches index lEl - 1 before calling.
-                    .lPhDur = Val(Round((gfreqParL(lEl - 1).lPhDur / gstLeft.sTimeBase)))
+                    .lPhDur = Round(gfreqParL(lEl - 1).lPhDur / gstLeft.sTimeBase)
                     ' Durations are handed over in time-base ticks. For example, sPP 400 with
                     ' sTimeBase 0.5 gives 800.
-                    .lPulsePeriod = Val(Round(sPP / gstLeft.sTimeBase))
-                    lOffset = Val(Round(glOffsetL / gstLeft.sTimeBase))
+                    .lPulsePeriod = Round(sPP / gstLeft.sTimeBase)
+                    lOffset = Round(glOffsetL / gstLeft.sTimeBase)
 
                     Select Case glExpType
                         Case enumExperi.eVOPLS
@@ -141,7 +141,7 @@ Module Create
                             ' The same threshold fills both threshold arguments. Ramps are given
                             ' in pulses (ramp 50 with sPP 1000 gives 50), the trapezoid spacing in
                             ' time-base ticks, and the rate as 1000000 / lPeriod (2000 gives 500).
-                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParL(lEl - 1).sTHR, gfreqParL(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / gstLeft.sTimeBase), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
+                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round(1000 * lRampOn / sPP), Round(1000 * lRampOff / sPP), gfreqParL(lEl - 1).sTHR, gfreqParL(lEl - 1).sTHR, lTrapNr, Round((lTrapLength + sTrapInterval) * 1000 / gstLeft.sTimeBase), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
                     End Select
 
                     If Len(ErrMessage) Then GoTo AssignStimulus_Error
@@ -178,16 +178,16 @@ Module Create
                     .lElectrode = lEl
                     .sAmp = sAmp
                     .lRange = gfreqParR(lEl - 1).lRange
-                    .lPhDur = Val(Round((gfreqParR(lEl - 1).lPhDur / gstRight.sTimeBase)))
-                    .lPulsePeriod = Val(Round(sPP / gstRight.sTimeBase))
-                    lOffset = Val(Round(glOffsetR / gstRight.sTimeBase))
+                    .lPhDur = Round(gfreqParR(lEl - 1).lPhDur / gstRight.sTimeBase)
+                    .lPulsePeriod = Round(sPP / gstRight.sTimeBase)
+                    lOffset = Round(glOffsetR / gstRight.sTimeBase)
 
                     Select Case glExpType
                         Case enumExperi.eVOPLS
 
                             ' Same argument layout as the left ear, using the right ear's
                             ' parameters and time base.
-                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round((1000 * lRampOn) / (sPP)), Round((1000 * lRampOff) / (sPP)), gfreqParR(lEl - 1).sTHR, gfreqParR(lEl - 1).sTHR, lTrapNr, Round(((lTrapLength + sTrapInterval) * 1000) / (gstRight.sTimeBase)), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
+                            ErrMessage = MatlabStimulus("PitchSIPIGen", .sAmp, .lRange, .lElectrode, .lPhDur, lTrapNumber, .lPulsePeriod, lOffset, Round(1000 * lRampOn / sPP), Round(1000 * lRampOff / sPP), gfreqParR(lEl - 1).sTHR, gfreqParR(lEl - 1).sTHR, lTrapNr, Round((lTrapLength + sTrapInterval) * 1000 / gstRight.sTimeBase), lSipiWidth, lSipiPeriod, 1000000 / lPeriod, lMD, lSipiPhase)
                     End Select
 
                     If Len(ErrMessage) Then GoTo AssignStimulus_Error
@@ -274,11 +274,11 @@ Function CreateStimSequence(ByVal lRow As Integer, _
         End If
 
         ' Electrode n needs index n - 1 in the ear's parameter array.
-        If ((GetUbound(gfreqParL) < glElectrodeL - 1)) Then
+        If GetUbound(gfreqParL) < glElectrodeL - 1 Then
             ErrMessage = ErrMessage & "Left Channel: Signal not specified for electrode " & TStr(glElectrodeL) & vbCrLf
         End If
 
-        If ((GetUbound(gfreqParR) < glElectrodeR - 1)) Then
+        If GetUbound(gfreqParR) < glElectrodeR - 1 Then
             ErrMessage = ErrMessage & "Right Channel: Signal not specified for electrode " & TStr(glElectrodeR) & vbCrLf
         End If
 

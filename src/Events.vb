@@ -978,8 +978,8 @@ GoOut:
                     If Len(.Item(.ItemIndex, "AMPS L")) = 0 Or Len(.Item(.ItemIndex, "AMPS R")) = 0 Or Len(.Item(.ItemIndex, "RESPONSES")) = 0 Then
                         .Item(.ItemIndex, "AMPS L") = .Item(.ItemIndex, "START AMP L")
                         .Item(.ItemIndex, "AMPS R") = .Item(.ItemIndex, "START AMP R")
-                        dLAmp = CDbl(Val(.Item(.ItemIndex, "START AMP L")))
-                        dRAmp = CDbl(Val(.Item(.ItemIndex, "START AMP R")))
+                        dLAmp = Val(.Item(.ItemIndex, "START AMP L"))
+                        dRAmp = Val(.Item(.ItemIndex, "START AMP R"))
 
                     Else
 
@@ -1017,8 +1017,8 @@ GoOut:
                             .Item(.ItemIndex, "AMPS R") = szError
                         End If
 
-                        dLAmp = CDbl(Val(aszAmpL(UBound(aszAmpL))))
-                        dRAmp = CDbl(Val(aszAmpR(UBound(aszAmpR))))
+                        dLAmp = Val(aszAmpL(UBound(aszAmpL)))
+                        dRAmp = Val(aszAmpR(UBound(aszAmpR)))
 
                         dStepSize = dInitStepSize
                         If Len(.Item(.ItemIndex, "TURNAROUNDS")) > 0 Then
@@ -1032,10 +1032,10 @@ GoOut:
                         End If
 
                         'Compute Left Stepsize
-                        If dLAmp <> -1 Then lLStepSize = CInt(Round((lLMcl - lLThr) * dStepSize / 100, 0))
+                        If dLAmp <> -1 Then lLStepSize = Round((lLMcl - lLThr) * dStepSize / 100, 0)
 
                         'Compute Right Stepsize
-                        If dRAmp <> -1 Then lRStepSize = CInt(Round((lRMcl - lRThr) * dStepSize / 100, 0))
+                        If dRAmp <> -1 Then lRStepSize = Round((lRMcl - lRThr) * dStepSize / 100, 0)
                         Console.WriteLine("Stepsize: " & TStr(Round(dStepSize, 2)) & "% -- Stepsize: " & TStr(lLStepSize) & " cuL, " & TStr(lRStepSize) & " cuR")
 
                         'Computing Start Amplitude for next try
@@ -1077,7 +1077,7 @@ GoOut:
                             ' The last list entry is the amplitude of the trial just answered. If
                             ' that was already MCL and the next step would exceed it again, the
                             ' item ends as FinishedError and no stimulus is made for it.
-                            If CDbl(Val(aszAmpL(UBound(aszAmpL)))) = lLMcl Then
+                            If Val(aszAmpL(UBound(aszAmpL))) = lLMcl Then
                                 .Item(.ItemIndex, "DESCRIPTION") = "MCL L reached again! " & .Item(.ItemIndex, "DESCRIPTION")
                                 .ItemStatus(.ItemIndex) = clsItemList.Status.FinishedError
                                 GoTo GetNextItem
@@ -1090,7 +1090,7 @@ GoOut:
                         If dRAmp > lRMcl Then
                             dRAmp = lRMcl
 
-                            If CDbl(Val(aszAmpR(UBound(aszAmpR)))) = lRMcl Then
+                            If Val(aszAmpR(UBound(aszAmpR))) = lRMcl Then
                                 .Item(.ItemIndex, "DESCRIPTION") = "MCL R reached again! " & .Item(.ItemIndex, "DESCRIPTION")
                                 .ItemStatus(.ItemIndex) = clsItemList.Status.FinishedError
                                 GoTo GetNextItem
@@ -1195,7 +1195,7 @@ GoOut:
                     '##########################################################################
 
                     'Reference in the first (lRefInterval = 0) or in the second interval (lRefInterval = 1), at random
-                    lRefInterval = CInt(Int(Rnd() * 2))
+                    lRefInterval = Int(Rnd() * 2)
 
                     For lRRef1Or2 = 0 To 1
 
