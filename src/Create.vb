@@ -26,19 +26,15 @@ Module Create
         Dim sMessageReff As String
         Dim sMessageTar As String
         Dim sMessageLine As String
-        Dim c As clsItemList
 
         sMessage = ""
         sMessageReff = ""
         sMessageTar = ""
         sMessageLine = "Line " & TStr(lRow + 1) & ":" & vbCrLf
 
-        c = FWintern.ItemList
-
-        PP = Val(c.Item(lRow, "PP"))
-        lRefPP = Val(c.Item(lRow, "REF PP"))
-        lTargetPP = Val(c.Item(lRow, "TARGET PP"))
-        c = Nothing
+        PP = Val(FWintern.ItemList.Item(lRow, "PP"))
+        lRefPP = Val(FWintern.ItemList.Item(lRow, "REF PP"))
+        lTargetPP = Val(FWintern.ItemList.Item(lRow, "TARGET PP"))
 
         NrRPTS = lRefPP / PP
         NrTPTS = lTargetPP / PP
@@ -55,14 +51,11 @@ Module Create
             sMessageTar = "Target PP has to be an integer multiple of the Pulse Period." & vbCrLf
         End If
 
-        c = FWintern.ItemList
-
         ' The row is rewritten with the rounded multiple even when a message is returned. With the
         ' numbers above, REF PP becomes 200, so a second check of the row passes unless the ratio
         ' rounded to 0.
-        c.Item(lRow, "REF PP") = TStr(Round(NrRPTS) * PP)
-        c.Item(lRow, "TARGET PP") = TStr(Round(NrTPTS) * PP)
-        c = Nothing
+        FWintern.ItemList.Item(lRow, "REF PP") = TStr(Round(NrRPTS) * PP)
+        FWintern.ItemList.Item(lRow, "TARGET PP") = TStr(Round(NrTPTS) * PP)
 
         If Len(sMessageReff) <> 0 Or Len(sMessageTar) <> 0 Then
             sMessage = sMessageLine & sMessageReff & sMessageTar
@@ -286,29 +279,25 @@ Function CreateStimSequence(ByVal lRow As Integer, _
             GoTo AssignStimulus_Error
         End If
 
-        Dim c As clsItemList
-
-        c = FWintern.ItemList
-
         lTrapLength = glTrapLength
         sTrapInterval = gsTrapInterval
         lRampOn = glRampOnDuration
         lRampOff = glRampOffDuration
         lTrapNr = glTrapNumber
 
-        lSipiPeriod = Val(c.Item(lRow, "PP"))
-        lSipiFact = Val(c.Item(lRow, "SIPI FACTOR"))
+        lSipiPeriod = Val(FWintern.ItemList.Item(lRow, "PP"))
+        lSipiFact = Val(FWintern.ItemList.Item(lRow, "SIPI FACTOR"))
 
-        lRefPP = Val(c.Item(lRow, "REF PP"))
-        lRefMD = Val(c.Item(lRow, "REF MD"))
-        lRefSIPIw = Val(c.Item(lRow, "REF SIPI WIDTH"))
-        lRefSIPIp = Val(c.Item(lRow, "REF SIPI PHASE"))
+        lRefPP = Val(FWintern.ItemList.Item(lRow, "REF PP"))
+        lRefMD = Val(FWintern.ItemList.Item(lRow, "REF MD"))
+        lRefSIPIw = Val(FWintern.ItemList.Item(lRow, "REF SIPI WIDTH"))
+        lRefSIPIp = Val(FWintern.ItemList.Item(lRow, "REF SIPI PHASE"))
 
-        lTarPP = Val(c.Item(lRow, "TARGET PP"))
-        lTarMD = Val(c.Item(lRow, "TARGET MD"))
+        lTarPP = Val(FWintern.ItemList.Item(lRow, "TARGET PP"))
+        lTarMD = Val(FWintern.ItemList.Item(lRow, "TARGET MD"))
 
-        lTarSIPIw = Val(c.Item(lRow, "TARGET SIPI WIDTH"))
-        lTarSIPIp = Val(c.Item(lRow, "TARGET SIPI PHASE"))
+        lTarSIPIw = Val(FWintern.ItemList.Item(lRow, "TARGET SIPI WIDTH"))
+        lTarSIPIp = Val(FWintern.ItemList.Item(lRow, "TARGET SIPI PHASE"))
 
         '--- Referenz Channel
         sAmpRefL = glRefAmpL
@@ -318,8 +307,6 @@ Function CreateStimSequence(ByVal lRow As Integer, _
         ' lSipiPeriod.
         lAmpPeriodRef = lSipiFact * lRefPP / 1000
         lAmpPeriodTar = lSipiFact * lTarPP / 1000
-
-        c = Nothing
 
         If Len(ErrMessage) Then
             GoTo AssignStimulus_Error
@@ -347,22 +334,18 @@ Function CreateStimSequence(ByVal lRow As Integer, _
             End If
         End If
 
-        c = FWintern.ItemList
-
         '--- Signal Channel
         If sAmpLtar = - 200 Then
-            sAmpTarL = Val(c.Item(lRow, "START AMP L"))
+            sAmpTarL = Val(FWintern.ItemList.Item(lRow, "START AMP L"))
         Else
             sAmpTarL = sAmpLtar
         End If
 
         If sAmpRtar = - 200 Then
-            sAmpTarR = Val(c.Item(lRow, "START AMP R"))
+            sAmpTarR = Val(FWintern.ItemList.Item(lRow, "START AMP R"))
         Else
             sAmpTarR = sAmpRtar
         End If
-
-        c = Nothing
 
         ' There is no CheckStimulationFile test here, so target files are always built again.
         If sAmpTarL <> -1 Then
