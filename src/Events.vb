@@ -344,7 +344,7 @@ Module Events
     '####################################################################
     'Setting all buttons/statuslists etc
     '####################################################################
-    Public Sub OnExpShow(ByRef lType As Integer, ByRef rectPos As Proc.RECT, Optional ByRef lFlags As frmExp.EXPFLAGS = 0)
+    Public Sub OnExpShow(ByRef lType As Integer, ByRef rectPos As Proc.RECT, Optional ByRef lFlags As frmExp.EXPFLAGS = frmExp.EXPFLAGS.NONE)
 
         Dim alResponse() As Integer
 
@@ -364,7 +364,7 @@ Module Events
         'Setting Buttons for Responses
         ReDim alResponse(glExpAFC(lType) - 1)
         Select Case lType
-            Case 0
+            Case enumExperi.eVOPLS
                 alResponse(0) = 6
                 alResponse(1) = 7
         End Select
@@ -373,7 +373,7 @@ Module Events
         'Setting Keys for Responses
         ReDim alResponse(glExpAFC(lType) - 1)
         Select Case lType
-            Case 0
+            Case enumExperi.eVOPLS
                 ' NumPad4 answers the first interval and NumPad6 the second, in the order of the
                 ' response names.
                 alResponse(0) = Keys.NumPad4
@@ -400,7 +400,7 @@ Module Events
 
             ' Only type 0 builds a list. Other types return 0 with the list unchanged.
             Select Case glExpType
-                Case 0
+                Case enumExperi.eVOPLS
                     '##########################################################################
                     'Initialise Constants for ItemList creation
                     '##########################################################################
@@ -613,8 +613,8 @@ Error_Handler:
         End If
         frmMain.SetStatus("Lref: " & szLOff)
         frmMain.SetStatus("Rref: " & szHOff)
-        frmMain.SetOutputStatus(0, 3)
-        frmMain.SetOutputStatus(1, 3)
+        frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 3)
+        frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 3)
 
         'Present a reference stimulus
         frmMain.SetStatus("Stimulation of reference in process - Please wait...")
@@ -639,8 +639,8 @@ Error_Handler:
                 End If
             End If
 
-            frmMain.SetOutputStatus(0, 0)
-            frmMain.SetOutputStatus(1, 0)
+            frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 0)
+            frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 0)
 
             'Wait for the inter-stimulus break
             WaitHP(lStart, 0)
@@ -662,8 +662,8 @@ Error_Handler:
                     End If
                     frmMain.SetStatus("Ltar: " & szLeft)
                     frmMain.SetStatus("Rtar: " & szRight)
-                    frmMain.SetOutputStatus(0, 3)
-                    frmMain.SetOutputStatus(1, 3)
+                    frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 3)
+                    frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 3)
                     'Present a target stimulus
                     frmMain.SetStatus("Stimulation of target in process - Please wait...")
 
@@ -688,8 +688,8 @@ Error_Handler:
                                 Exit Function
                             End If
 
-                            frmMain.SetOutputStatus(0, 0)
-                            frmMain.SetOutputStatus(1, 0)
+                            frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 0)
+                            frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 0)
 
                         End If
                     End If
@@ -1227,8 +1227,8 @@ GoOut:
                             End If
                         End If
 
-                        frmMain.SetOutputStatus(0, 3)
-                        frmMain.SetOutputStatus(1, 3)
+                        frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 3)
+                        frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 3)
 
                         'Show interval
 
@@ -1267,8 +1267,8 @@ GoOut:
                         WaitHP(lStart, 0)
                         If WaitHP(lStart, glPostStimVisu) Then GoTo GoOut_Exp_Canceled 'CANCEL THE WHOLE LOOP
 
-                        frmMain.SetOutputStatus(0, 0)
-                        frmMain.SetOutputStatus(1, 0)
+                        frmMain.SetOutputStatus(enumEarChannel.eLeftChannel, 0)
+                        frmMain.SetOutputStatus(enumEarChannel.eRightChannel, 0)
 
                         'Show interval
                         frmExp.ShowStimScreen(256)

@@ -72,7 +72,7 @@ Public Class frmMain
         Dim rectPos As New Proc.RECT With {.Left = Left + 100, .Top = Top + 50, .Width = 600, .Height = 500}
 
         If lRow < 0 Then Exit Sub
-        ExpSuite.Events.OnExpShow(glExpType, rectPos, 0)
+        ExpSuite.Events.OnExpShow(glExpType, rectPos, frmExp.EXPFLAGS.NONE)
         Dim szResult As String = ExpSuite.Events.OnStartExperiment(lRow)
         frmExp.Hide()
         If Len(szResult) Then MsgBox(szResult, MsgBoxStyle.Information, "Start Experiment")
