@@ -8,7 +8,7 @@ Module Program
     ' instances belong to the thread that runs the test.
     '--------------------------------------------------------------------------------
 
-    ' The ears of the issues: one electrode each with THR 10, MCL 100, Range 2, Phase Duration 25
+    ' The ears of the tests: one electrode each with THR 10, MCL 100, Range 2, Phase Duration 25
     Public ReadOnly gaszEars() As String = {"Electrode Left", "1", "Electrode Right", "1", "THR Left", "10", "MCL Left", "100", "Range Left", "2", "Phase Duration Left", "25", "THR Right", "10", "MCL Right", "100", "Range Right", "2", "Phase Duration Right", "25"}
 
     Public Sub StartProgram()
